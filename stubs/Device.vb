@@ -1,11 +1,12 @@
 ' Stand-in for the device behind the serial line, compiled in only by the StandIn build. It is
 ' attached to COM1 and answers the frames that Form1 sends: the status query, the compatible-mode
 ' frame, block reads ("?1 SF1 hhhh"), block writes ("!1 SF1 hhhh" and then 256 raw bytes) and
-' "!1 UAD n". Its memory covers every four-hex-digit address, starts filled with &HFF and keeps what
-' it holds for as long as the program runs.
+' "!1 UAD n". Its memory holds a 256-byte block at every four-hex-digit address (the addresses that
+' Form1 uses lie closer than 256 apart, and it verifies each block on its own), starts filled with
+' &HFF and keeps what it holds for as long as the program runs.
 Public Module Device
     Public Const PortName As String = "COM1"
-    Public ReadOnly Memory() As Byte = Enumerable.Repeat(CByte(&HFF), &H10000 + 255).ToArray()
+    Public ReadOnly Memory As New Dictionary(Of Integer, Byte())
     Public HasSignal As Boolean = True
     Public Compatible As Boolean
     Public Uad As String
@@ -13,6 +14,12 @@ Public Module Device
     Private ReadOnly Ack() As Byte = System.Text.Encoding.ASCII.GetBytes("@1 0" & vbCr)
     Private ReadOnly frame As New List(Of Byte)
     Private writeAddress As Integer = -1
+
+    ' The block at the address; one that was never written holds &HFF.
+    Public Function Block(ByVal address As Integer) As Byte()
+        If Not Memory.ContainsKey(address) Then Memory(address) = Enumerable.Repeat(CByte(&HFF), 256).ToArray()
+        Return Memory(address)
+    End Function
 
     ' Takes the bytes that arrive on the line and returns the device's reply to them. A frame ends
     ' with CR or LF, except the 256 bytes after a block write, which are taken as they are.
@@ -22,7 +29,7 @@ Public Module Device
             frame.Add(value)
             If writeAddress >= 0 Then
                 If frame.Count = 256 Then
-                    frame.CopyTo(Memory, writeAddress)
+                    frame.CopyTo(Block(writeAddress))
                     writeAddress = -1
                     frame.Clear()
                     reply.AddRange(Ack)
@@ -48,7 +55,7 @@ Public Module Device
         End Select
         Dim text As String = System.Text.Encoding.ASCII.GetString(command).TrimEnd(ChrW(13))
         If text.StartsWith("?1 SF1 ") Then
-            Return Ack.Concat(Memory.Skip(Convert.ToInt32(text.Substring(7), 16)).Take(256)).ToArray()
+            Return Ack.Concat(Block(Convert.ToInt32(text.Substring(7), 16))).ToArray()
         ElseIf text.StartsWith("!1 SF1 ") Then
             writeAddress = Convert.ToInt32(text.Substring(7), 16)
             Return Ack
