@@ -8,17 +8,17 @@ Namespace Global.System.IO.Ports
         Private opened As Boolean
 
         Public Property PortName As String = "COM1"
-        Public Property BaudRate As Integer = 9600
-        Public Property DataBits As Integer = 8
-        Public Property StopBits As StopBits = StopBits.One
-        Public Property Parity As Parity = Parity.None
-        Public Property ReadBufferSize As Integer = 4096
-        Public Property WriteBufferSize As Integer = 2048
-        Public Property ParityReplace As Byte = 63
+        Public Property BaudRate As Integer
+        Public Property DataBits As Integer
+        Public Property StopBits As StopBits
+        Public Property Parity As Parity
+        Public Property ReadBufferSize As Integer
+        Public Property WriteBufferSize As Integer
+        Public Property ParityReplace As Byte
         Public Property DiscardNull As Boolean
         Public Property RtsEnable As Boolean
         Public Property DtrEnable As Boolean
-        Public Property NewLine As String = vbLf
+        Public Property NewLine As String
 
         Public Shared Function GetPortNames() As String()
             Return New String() {Global._3x3gyaku_gyouretsu.Device.PortName}
