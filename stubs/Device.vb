@@ -1,9 +1,10 @@
 ' Stand-in for the device behind the serial line, compiled in only by the StandIn build. It is
 ' attached to COM1 and answers the frames that Form1 sends: the status query, the compatible-mode
 ' frame, block reads ("?1 SF1 hhhh"), block writes ("!1 SF1 hhhh" and then 256 raw bytes) and
-' "!1 UAD n". Its memory holds a 256-byte block at every four-hex-digit address (the addresses that
-' Form1 uses lie closer than 256 apart, and it verifies each block on its own), starts filled with
-' &HFF and keeps what it holds for as long as the program runs.
+' "!1 UAD n"; a block command whose address is not hex is refused. Its memory holds a 256-byte
+' block at every four-hex-digit address (the addresses that Form1 uses lie closer than 256 apart,
+' and it verifies each block on its own), starts filled with &HFF and keeps what it holds for as
+' long as the program runs.
 Public Module Device
     Public Const PortName As String = "COM1"
     Public ReadOnly Memory As New Dictionary(Of Integer, Byte())
@@ -54,10 +55,15 @@ Public Module Device
                 Return Ack
         End Select
         Dim text As String = System.Text.Encoding.ASCII.GetString(command).TrimEnd(ChrW(13))
+        Dim address As Integer
+        If text.StartsWith("?1 SF1 ") Or text.StartsWith("!1 SF1 ") Then
+            ' A block command whose address is not hex is refused with a single NAK byte.
+            If Not Integer.TryParse(text.Substring(7), Globalization.NumberStyles.AllowHexSpecifier, Nothing, address) Then Return New Byte() {&H15}
+        End If
         If text.StartsWith("?1 SF1 ") Then
-            Return Ack.Concat(Block(Convert.ToInt32(text.Substring(7), 16))).ToArray()
+            Return Ack.Concat(Block(address)).ToArray()
         ElseIf text.StartsWith("!1 SF1 ") Then
-            writeAddress = Convert.ToInt32(text.Substring(7), 16)
+            writeAddress = address
             Return Ack
         ElseIf text.StartsWith("!1 UAD ") Then
             Uad = text.Substring(7)

@@ -1,7 +1,8 @@
 ' Stand-in for System.IO.Ports.SerialPort, compiled in only by the StandIn build. This machine has
 ' no serial line, and Mono's SerialPort can neither set ParityReplace nor open a pseudo-terminal, so
 ' this class carries Form1's bytes to the stand-in device on COM1 (Device.vb) and hands its replies
-' back. It has only the members that Form1 calls.
+' back. COM2 is a port with nothing attached, so what is written there gets no reply. It has only
+' the members that Form1 calls.
 Namespace Global.System.IO.Ports
     Public Class SerialPort
         Private ReadOnly received As New List(Of Byte)
@@ -21,7 +22,7 @@ Namespace Global.System.IO.Ports
         Public Property NewLine As String
 
         Public Shared Function GetPortNames() As String()
-            Return New String() {Global._3x3gyaku_gyouretsu.Device.PortName}
+            Return New String() {Global._3x3gyaku_gyouretsu.Device.PortName, "COM2"}
         End Function
 
         Public ReadOnly Property IsOpen As Boolean
@@ -37,6 +38,7 @@ Namespace Global.System.IO.Ports
         End Property
 
         Public Sub Open()
+            If opened Then Throw New InvalidOperationException("The port is already open.")
             If Array.IndexOf(GetPortNames(), PortName) < 0 Then
                 Throw New IOException("The port '" & PortName & "' does not exist.")
             End If
@@ -56,6 +58,7 @@ Namespace Global.System.IO.Ports
         End Sub
 
         Public Sub Write(ByVal buffer() As Byte, ByVal offset As Integer, ByVal count As Integer)
+            If PortName <> Global._3x3gyaku_gyouretsu.Device.PortName Then Return
             received.AddRange(Global._3x3gyaku_gyouretsu.Device.Receive(buffer.Skip(offset).Take(count)))
         End Sub
 
