@@ -353,20 +353,23 @@ Public Class Form1
         ReDim addList(4)
         chrdata = Nothing
 
-        ' The file must hold five records, each made of an "Address" line, one address line, a
-        ' "Data" line, and 256 hex lines. Any deviation stops before the port is opened.
+        ' The file must hold five records, each made of an "Address" line, an address line of four
+        ' or more characters, a "Data" line, and 256 hex lines. Any deviation stops before the port
+        ' is opened.
         For add = 0 To 4
             chrdata = sr.ReadLine
             If chrdata <> "Address" Then
                 MsgBox("Wrong File.")
+                sr.Close()
                 Exit Sub
             End If
             chrdata = sr.ReadLine
             addList(add) = chrdata
             chrdata = sr.ReadLine
 
-            If chrdata <> "Data" Then
+            If chrdata <> "Data" Or Len(addList(add)) < 4 Then
                 MsgBox("Wrong File.")
+                sr.Close()
                 Exit Sub
             End If
             For data = 0 To 255
@@ -379,12 +382,14 @@ Public Class Form1
                     Filedata(data, add) = chrdata
                 Catch ex As Exception
                     MsgBox("Wrong File(2).")
+                    sr.Close()
                     Exit Sub
                 End Try
 
             Next
 
         Next
+        sr.Close()
 
         ' NewLine affects only WriteLine in chrcom. Binary frames from nwhostbyte are written with
         ' no terminator added.
@@ -437,8 +442,8 @@ Public Class Form1
             sendcommandbyte(4) = &H46
             sendcommandbyte(5) = &H31
             sendcommandbyte(6) = &H20
-            ' Bytes 7 to 10 carry the first four characters of the address line. A line shorter
-            ' than four characters throws here.
+            ' Bytes 7 to 10 carry the first four characters of the address line. A shorter line was
+            ' refused as a wrong file.
             sendcommandbyte(7) = CByte(Asc(chrdata.Substring(0, 1)))
             sendcommandbyte(8) = CByte(Asc(chrdata.Substring(1, 1)))
             sendcommandbyte(9) = CByte(Asc(chrdata.Substring(2, 1)))
@@ -450,9 +455,9 @@ Public Class Form1
 
             chrdata = nwhostbyte(sendcommandbyte)
             If chrdata = "ok" Then
-                ' The data block is sent only after this exact five-byte header. Any other reply
-                ' skips this block with no message, and the loop moves on to the next address.
-                If ackdata(0) = &H40 And ackdata(1) = &H31 And ackdata(2) = &H20 And ackdata(3) = &H30 And ackdata(4) = &HD Then
+                ' The data block is sent only after this exact five-byte header. Any other reply is a
+                ' failure, and nothing more is sent.
+                If ackdata.Length >= 5 AndAlso (ackdata(0) = &H40 And ackdata(1) = &H31 And ackdata(2) = &H20 And ackdata(3) = &H30 And ackdata(4) = &HD) Then
 
                     ReDim sendcommandbyte(255)
                     For data = 0 To 255
@@ -467,12 +472,21 @@ Public Class Form1
                     chrdata = nwhostbyte(sendcommandbyte)
                     If chrdata = "ng" Then
                         MsgBox("Failed")
+                        _com.Close()
+                        AddMessage(" --- " & _com.PortName & "close")
                         Exit Sub
                     End If
+                Else
+                    MsgBox("Failed")
+                    _com.Close()
+                    AddMessage(" --- " & _com.PortName & "close")
+                    Exit Sub
                 End If
 
             ElseIf chrdata = "ng" Then
                 MsgBox("Failed")
+                _com.Close()
+                AddMessage(" --- " & _com.PortName & "close")
                 Exit Sub
             End If
 
@@ -543,6 +557,8 @@ Public Class Form1
         ' takes each address from add_def.
         If sd_add.Length = 0 Or sd_add.Length > 4 Then
             MsgBox("Address Errer")
+            _com.Close()
+            AddMessage(" --- " & _com.PortName & "close")
             Exit Sub
         Else
             sd_add = sd_add.PadLeft(4, "0"c)
@@ -574,12 +590,14 @@ Public Class Form1
                 AddMessage(" --- " & _com.PortName & "close")
                 Exit Sub
             ElseIf rd = "ok" Then
-                If ackdata(0) = &H40 And ackdata(1) = &H31 And ackdata(2) = &H20 And ackdata(3) = &H30 And ackdata(4) = &HD Then
+                If ackdata.Length >= 5 AndAlso (ackdata(0) = &H40 And ackdata(1) = &H31 And ackdata(2) = &H20 And ackdata(3) = &H30 And ackdata(4) = &HD) Then
                     ' Sent after each good header. chrcom returns as soon as this is written.
                     chrcom("@1 0")
                 Else
                     MsgBox("Failed")
                     ProgressBar1.Value = 0
+                    _com.Close()
+                    AddMessage(" --- " & _com.PortName & "close")
                     Exit Sub
 
                 End If
@@ -769,6 +787,12 @@ Public Class Form1
         ' default.txt is read from the startup folder and must have the same five-record layout as
         ' a saved file.
         truepath = moto_dy & "\default.txt"
+        If My.Computer.FileSystem.FileExists(truepath) = False Then
+            MsgBox("Not found default.txt.")
+            _com.Close()
+            AddMessage(" --- " & _com.PortName & "close")
+            Exit Sub
+        End If
         Dim sr As New System.IO.StreamReader( _
             truepath, System.Text.Encoding.Default)
         Dim Filedata(255, 16) As String
@@ -779,14 +803,20 @@ Public Class Form1
             chrdata = sr.ReadLine
             If chrdata <> "Address" Then
                 MsgBox("Wrong File.")
+                sr.Close()
+                _com.Close()
+                AddMessage(" --- " & _com.PortName & "close")
                 Exit Sub
             End If
             chrdata = sr.ReadLine
             addList(add) = chrdata
             chrdata = sr.ReadLine
 
-            If chrdata <> "Data" Then
+            If chrdata <> "Data" Or Len(addList(add)) < 4 Then
                 MsgBox("Wrong File.")
+                sr.Close()
+                _com.Close()
+                AddMessage(" --- " & _com.PortName & "close")
                 Exit Sub
             End If
             For data = 0 To 255
@@ -797,12 +827,16 @@ Public Class Form1
                     Filedata(data, add) = chrdata
                 Catch ex As Exception
                     MsgBox("Wrong File(2).")
+                    sr.Close()
+                    _com.Close()
+                    AddMessage(" --- " & _com.PortName & "close")
                     Exit Sub
                 End Try
 
             Next
 
         Next
+        sr.Close()
 
         chr_FD = New Byte(6 - 1) {}
         chr_FD(0) = System.Convert.ToInt32("3F", 16)
@@ -883,11 +917,13 @@ Public Class Form1
             Exit Sub
         End If
         If ackstr = "ok" Then
-            If ackdata(0) = &H40 And ackdata(1) = &H31 And ackdata(2) = &H20 And ackdata(3) = &H30 And ackdata(4) = &HD Then
+            If ackdata.Length >= 5 AndAlso (ackdata(0) = &H40 And ackdata(1) = &H31 And ackdata(2) = &H20 And ackdata(3) = &H30 And ackdata(4) = &HD) Then
                 chrcom("@1 0")
             Else
                 MsgBox("Failed")
                 ProgressBar1.Value = 0
+                _com.Close()
+                AddMessage(" --- " & _com.PortName & "close")
                 Exit Sub
             End If
 
@@ -923,7 +959,7 @@ Public Class Form1
 
             ackstr = nwhostbyte(chr_FD)
             If ackstr = "ok" Then
-                If ackdata(0) = &H40 And ackdata(1) = &H31 And ackdata(2) = &H20 And ackdata(3) = &H30 And ackdata(4) = &HD Then
+                If ackdata.Length >= 5 AndAlso (ackdata(0) = &H40 And ackdata(1) = &H31 And ackdata(2) = &H20 And ackdata(3) = &H30 And ackdata(4) = &HD) Then
 
                     ReDim chr_FD(255)
                     For data = 0 To 255
@@ -942,6 +978,8 @@ Public Class Form1
 
             ElseIf ackstr = "ng" Then
                 MsgBox("Failed")
+                _com.Close()
+                AddMessage(" --- " & _com.PortName & "close")
                 Exit Sub
             End If
 
@@ -974,11 +1012,13 @@ Public Class Form1
                 Exit Sub
             End If
             If ackstr = "ok" Then
-                If ackdata(0) = &H40 And ackdata(1) = &H31 And ackdata(2) = &H20 And ackdata(3) = &H30 And ackdata(4) = &HD Then
+                If ackdata.Length >= 5 AndAlso (ackdata(0) = &H40 And ackdata(1) = &H31 And ackdata(2) = &H20 And ackdata(3) = &H30 And ackdata(4) = &HD) Then
                     chrcom("@1 0")
                 Else
                     MsgBox("Failed")
                     ProgressBar1.Value = 0
+                    _com.Close()
+                    AddMessage(" --- " & _com.PortName & "close")
                     Exit Sub
                 End If
 

@@ -47,8 +47,18 @@ Public Class Form1Tests
             End Sub
         answer.Start()
         button.Enabled = True
-        button.PerformClick()
-        answer.Stop()
+        Try
+            button.PerformClick()
+        Finally
+            answer.Stop()
+        End Try
+    End Sub
+
+    ' The port is free again when the next job can open it.
+    Private Sub AssertPortFreed(ByVal form As Form1)
+        Device.Uad = Nothing
+        Click(form.Button_cedia)
+        Assert.Equal("1", Device.Uad)
     End Sub
 
     ' The five-record layout of default.txt and of a saved file, with value(record, index) as data.
@@ -98,6 +108,21 @@ Public Class Form1Tests
         Assert.Equal("1", Device.Uad)
     End Sub
 
+    ' default.txt missing, with a short address line, then with an address the device refuses. After
+    ' each click the next default.txt is written, which fails while a reader still holds the file;
+    ' the last one is the original.
+    <Fact>
+    Public Sub WriteDefaultStopsOnAWrongDefaultTxtAndFreesPortAndFile()
+        Dim original = IO.File.ReadAllText("default.txt")
+        IO.File.Delete("default.txt")
+        For Each content In {original.Replace("0040", "40"), original.Replace("0AEA", "0AEX"), original}
+            Dim form = Open()
+            Click(form.Button1)
+            AssertPortFreed(form)
+            IO.File.WriteAllText("default.txt", content)
+        Next
+    End Sub
+
     <Fact>
     Public Sub WriteDefaultWritesNothingWithoutSignal()
         Device.HasSignal = False
@@ -112,6 +137,21 @@ Public Class Form1Tests
         IO.File.WriteAllText(path, Blocks(AddressOf Pattern))
         Click(Open().Button_Write, path)
         Assert.Equal(Blocks(AddressOf Pattern), DeviceBlocks())
+    End Sub
+
+    ' A port with no device, then an address the device refuses, after which nothing more is written.
+    <Fact>
+    Public Sub WriteStopsWhenTheDeviceFailsAndFreesThePort()
+        Dim path = IO.Path.GetFullPath("refused.txt")
+        IO.File.WriteAllText(path, Blocks(AddressOf Pattern).Replace("0AEA", "0AEX"))
+        Dim form = Open()
+        form.cmbPortName.Text = "COM2"
+        Click(form.Button_Write, path)
+        form.cmbPortName.Text = "COM1"
+        AssertPortFreed(form)
+        Click(form.Button_Write, path)
+        Assert.Equal(Enumerable.Repeat(CByte(&HFF), 256), Device.Block(&H14AA))
+        AssertPortFreed(form)
     End Sub
 
     <Fact>
@@ -143,6 +183,7 @@ Public Class Form1Tests
         form.TextBox_add.Text = ""
         Click(form.Button_Read)
         Assert.DoesNotContain("[SEND]", form.txtMessage.Text)
+        AssertPortFreed(form)
     End Sub
 
     <Fact>
