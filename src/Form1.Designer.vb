@@ -35,7 +35,7 @@ Partial Class Form1
         Me.Label_add = New System.Windows.Forms.Label
         Me.Button_cedia = New System.Windows.Forms.Button
         Me.Button_compatible = New System.Windows.Forms.Button
-        Me.Button1 = New System.Windows.Forms.Button
+        Me.Button_WriteDefault = New System.Windows.Forms.Button
         Me.SuspendLayout()
         '
         'Button_Write
@@ -132,21 +132,21 @@ Partial Class Form1
         Me.Button_compatible.Text = "Compatible"
         Me.Button_compatible.UseVisualStyleBackColor = True
         '
-        'Button1
+        'Button_WriteDefault
         '
-        Me.Button1.Location = New System.Drawing.Point(29, 105)
-        Me.Button1.Name = "Button1"
-        Me.Button1.Size = New System.Drawing.Size(94, 23)
-        Me.Button1.TabIndex = 305
-        Me.Button1.Text = "Write Default"
-        Me.Button1.UseVisualStyleBackColor = True
+        Me.Button_WriteDefault.Location = New System.Drawing.Point(29, 105)
+        Me.Button_WriteDefault.Name = "Button_WriteDefault"
+        Me.Button_WriteDefault.Size = New System.Drawing.Size(94, 23)
+        Me.Button_WriteDefault.TabIndex = 305
+        Me.Button_WriteDefault.Text = "Write Default"
+        Me.Button_WriteDefault.UseVisualStyleBackColor = True
         '
         'Form1
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 12.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.ClientSize = New System.Drawing.Size(290, 352)
-        Me.Controls.Add(Me.Button1)
+        Me.Controls.Add(Me.Button_WriteDefault)
         Me.Controls.Add(Me.Button_compatible)
         Me.Controls.Add(Me.Button_cedia)
         Me.Controls.Add(Me.Label_add)
@@ -176,6 +176,6 @@ Partial Class Form1
     Friend WithEvents Label_add As System.Windows.Forms.Label
     Friend WithEvents Button_cedia As System.Windows.Forms.Button
     Friend WithEvents Button_compatible As System.Windows.Forms.Button
-    Friend WithEvents Button1 As System.Windows.Forms.Button
+    Friend WithEvents Button_WriteDefault As System.Windows.Forms.Button
 
 End Class

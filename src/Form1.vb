@@ -330,7 +330,7 @@ Public Class Form1
 
     End Sub
 
-    Private Sub Button1_Click_2(ByVal sender As Object, ByVal e As System.EventArgs) Handles Button_Write.Click
+    Private Sub Button_Write_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Button_Write.Click
         txtMessage.Text = Nothing
 
         Dim addList() As String
@@ -499,7 +499,7 @@ Public Class Form1
     End Sub
 
 
-    Private Sub Button6_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button_Read.Click
+    Private Sub Button_Read_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button_Read.Click
 
 
         txtMessage.Text = Nothing
@@ -739,7 +739,7 @@ Public Class Form1
 
     End Sub
 
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
+    Private Sub Button_WriteDefault_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button_WriteDefault.Click
 
         Dim addList() As String
         Dim chrdata As String

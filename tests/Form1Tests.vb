@@ -103,7 +103,7 @@ Public Class Form1Tests
     <Fact>
     Public Sub WriteDefaultWritesDefaultTxtAndSendsUad()
         Device.Uad = Nothing
-        Click(Open().Button1)
+        Click(Open().Button_WriteDefault)
         Assert.Equal(IO.File.ReadAllText("default.txt"), DeviceBlocks())
         Assert.Equal("1", Device.Uad)
     End Sub
@@ -117,7 +117,7 @@ Public Class Form1Tests
         IO.File.Delete("default.txt")
         For Each content In {original.Replace("0040", "40"), original.Replace("0AEA", "0AEX"), original}
             Dim form = Open()
-            Click(form.Button1)
+            Click(form.Button_WriteDefault)
             AssertPortFreed(form)
             IO.File.WriteAllText("default.txt", content)
         Next
@@ -127,7 +127,7 @@ Public Class Form1Tests
     Public Sub WriteDefaultWritesNothingWithoutSignal()
         Device.HasSignal = False
         Dim before = DeviceBlocks()
-        Click(Open().Button1)
+        Click(Open().Button_WriteDefault)
         Assert.Equal(before, DeviceBlocks())
     End Sub
 
