@@ -1,12 +1,7 @@
 Imports System.Text
 
 Public Class Form1
-    Dim maech As Integer
     Private WithEvents _com As New System.IO.Ports.SerialPort
-    Dim sendcom() As Integer
-    Dim sendbyte As String
-    Dim sendcom200 As String
-    Dim sendchrcom As String
     Dim comstts As Integer = 0
     Dim readtime As Integer
     Dim moto_dy As String
@@ -70,17 +65,13 @@ Public Class Form1
         Me.Cursor = Cursors.WaitCursor
         comstts = 1
         Dim k As String
-        Dim i As String
-        Dim readdata As String
         Dim itm As String
         Dim j, p As Integer
-        Dim ackstr As String = "9999"
         Dim retrun_chrcom As String = "9999"
         j = 0
         p = 0
         Dim r As Integer = 0
         Dim g As Integer = 0
-        Dim q As Integer = 0
         Dim t As Integer = 0
         Dim s As Integer = 0
         k = "9999"
@@ -180,7 +171,6 @@ Public Class Form1
         Dim itm As String
         Dim ackstr As String = "9999"
         Dim retrun_chrcom As String = "9999"
-        Dim rcv_stts As Integer = 0
 
         Dim q As Integer = 0
         Dim t As Integer = 0
@@ -190,10 +180,9 @@ Public Class Form1
         itm = "9999"
         Dim portnames As String() = System.IO.Ports.SerialPort.GetPortNames()
         Dim y, a As Integer
-        Dim portcounr As Integer = 0
         ' The match is against the exact combo box text, so a name that is not in GetPortNames
         ' stops the call before anything is sent.
-        For y = portcounr To portnames.Length - 1
+        For y = 0 To portnames.Length - 1
             If portnames(y) = cmbPortName.Text Then a = 1
         Next
         If a = 0 Then
@@ -423,13 +412,6 @@ Public Class Form1
             Exit Sub
         End If
         Dim sendcommandbyte(8) As Byte
-
-        Dim fukusu_i As Integer
-
-        Dim ComChk(255, 16) As String
-        Dim rcv_len As Integer
-
-        Dim rcv_cnt As Integer
         ProgressBar1.Maximum = 4
         For add = 0 To 4
             chrdata = addList(add)
@@ -505,8 +487,6 @@ Public Class Form1
         txtMessage.Text = Nothing
         Dim sd_add As String
         Dim sendcommandbyte(8) As Byte
-        Dim add_list() As String
-        Dim chr_add As String
         Dim rd_data(255, 16) As String
         Dim add, data As Integer
         Dim rd As String
@@ -541,7 +521,7 @@ Public Class Form1
             comstts = 0
             Exit Sub
         End If
-        Dim i, j As Integer
+        Dim i As Integer
 
         ProgressBar1.Maximum = 4
 
