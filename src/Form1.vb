@@ -67,7 +67,6 @@ Public Class Form1
         Dim k As String
         Dim itm As String
         Dim j, p As Integer
-        Dim retrun_chrcom As String = "9999"
         j = 0
         p = 0
         Dim r As Integer = 0
@@ -89,10 +88,9 @@ Public Class Form1
                 AddMessage("[SND]" & sendcommand(j))
             Catch ex As Exception
                 MessageBox.Show(ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
-                retrun_chrcom = "ng"
                 comstts = 0
                 Me.Cursor = Cursors.Default
-                Return retrun_chrcom
+                Return "ng"
             End Try
 
             t = My.Computer.Clock.TickCount
@@ -106,10 +104,9 @@ Public Class Form1
             ' "@1 0" returns right after it is sent, with no reply read. Any strings after it in
             ' the same call are never sent.
             If sendcommand(j) = "@1 0" Then
-                retrun_chrcom = "ok"
                 comstts = 0
                 Me.Cursor = Cursors.Default
-                Return retrun_chrcom
+                Return "ok"
             End If
 
 
@@ -118,10 +115,9 @@ Public Class Form1
                 If My.Computer.Clock.TickCount - t > t_timeout Then
                     AddMessage("Communication Error !")
                     itm = Nothing
-                    retrun_chrcom = "ng"
                     comstts = 0
                     Me.Cursor = Cursors.Default
-                    Return retrun_chrcom
+                    Return "ng"
                 End If
 
                 If _com.BytesToRead > 0 Then
@@ -147,14 +143,9 @@ Public Class Form1
             itm = Nothing
         Next
 
-        Try
-            retrun_chrcom = k
-        Catch ex As Exception
-
-        End Try
         comstts = 0
         Me.Cursor = Cursors.Default
-        Return retrun_chrcom
+        Return k
 
     End Function
 
@@ -170,7 +161,6 @@ Public Class Form1
         Dim k As String
         Dim itm As String
         Dim ackstr As String = "9999"
-        Dim retrun_chrcom As String = "9999"
 
         Dim q As Integer = 0
         Dim t As Integer = 0
@@ -302,15 +292,10 @@ Public Class Form1
             k = itm
             itm = Nothing
         Next
-        Try
-            ' "ok" only means a reply arrived. Its content is not checked here.
-            retrun_chrcom = "ok"
-        Catch ex As Exception
-
-        End Try
         comstts = 0
         Me.Cursor = Cursors.Default
-        Return retrun_chrcom
+        ' "ok" only means a reply arrived. Its content is not checked here.
+        Return "ok"
 
     End Function
 
