@@ -683,15 +683,15 @@ Public Class Form1
 
         chr_FD = New Byte(9 - 1) {}
         ' The reply to this frame is logged but otherwise ignored.
-        chr_FD(0) = System.Convert.ToInt32("21", 16)
-        chr_FD(1) = System.Convert.ToInt32("89", 16)
-        chr_FD(2) = System.Convert.ToInt32("01", 16)
-        chr_FD(3) = System.Convert.ToInt32("53", 16)
-        chr_FD(4) = System.Convert.ToInt32("55", 16)
-        chr_FD(5) = System.Convert.ToInt32("52", 16)
-        chr_FD(6) = System.Convert.ToInt32("53", 16)
-        chr_FD(7) = System.Convert.ToInt32("31", 16)
-        chr_FD(8) = System.Convert.ToInt32("0A", 16)
+        chr_FD(0) = &H21
+        chr_FD(1) = &H89
+        chr_FD(2) = &H1
+        chr_FD(3) = &H53
+        chr_FD(4) = &H55
+        chr_FD(5) = &H52
+        chr_FD(6) = &H53
+        chr_FD(7) = &H31
+        chr_FD(8) = &HA
         readtime = 300
         ackstr = nwhostbyte(chr_FD)
         _com.Close()
@@ -804,12 +804,12 @@ Public Class Form1
         sr.Close()
 
         chr_FD = New Byte(6 - 1) {}
-        chr_FD(0) = System.Convert.ToInt32("3F", 16)
-        chr_FD(1) = System.Convert.ToInt32("89", 16)
-        chr_FD(2) = System.Convert.ToInt32("01", 16)
-        chr_FD(3) = System.Convert.ToInt32("53", 16)
-        chr_FD(4) = System.Convert.ToInt32("43", 16)
-        chr_FD(5) = System.Convert.ToInt32("0A", 16)
+        chr_FD(0) = &H3F
+        chr_FD(1) = &H89
+        chr_FD(2) = &H1
+        chr_FD(3) = &H53
+        chr_FD(4) = &H43
+        chr_FD(5) = &HA
         readtime = 300
         ackstr = nwhostbyte(chr_FD)
         ' This query must return exactly 13 bytes. Any other length stops the sequence before
@@ -832,15 +832,15 @@ Public Class Form1
         ' This is the same frame that the Compatible button sends. Unlike there, a failed reply
         ' stops the sequence.
         chr_FD = New Byte(9 - 1) {}
-        chr_FD(0) = System.Convert.ToInt32("21", 16)
-        chr_FD(1) = System.Convert.ToInt32("89", 16)
-        chr_FD(2) = System.Convert.ToInt32("01", 16)
-        chr_FD(3) = System.Convert.ToInt32("53", 16)
-        chr_FD(4) = System.Convert.ToInt32("55", 16)
-        chr_FD(5) = System.Convert.ToInt32("52", 16)
-        chr_FD(6) = System.Convert.ToInt32("53", 16)
-        chr_FD(7) = System.Convert.ToInt32("31", 16)
-        chr_FD(8) = System.Convert.ToInt32("0A", 16)
+        chr_FD(0) = &H21
+        chr_FD(1) = &H89
+        chr_FD(2) = &H1
+        chr_FD(3) = &H53
+        chr_FD(4) = &H55
+        chr_FD(5) = &H52
+        chr_FD(6) = &H53
+        chr_FD(7) = &H31
+        chr_FD(8) = &HA
         readtime = 300
         ackstr = nwhostbyte(chr_FD)
 
