@@ -275,9 +275,9 @@ Public Class Form1
                     ' reply.
                     ReDim ackdata(_com.BytesToRead - 1)
                     For vv = 1 To _com.BytesToRead
-                        ackdata((vv - 1)) = _com.ReadByte()
+                        ackdata(vv - 1) = _com.ReadByte()
                         Dim backcom As String
-                        backcom = Hex(ackdata((vv - 1)))
+                        backcom = Hex(ackdata(vv - 1))
                         ' Pads to two digits by taking the last two characters. For example, &HA
                         ' gives "00A", then "0A", and &HFF gives "00FF", then "FF".
                         itm = itm & ("00" & backcom).Substring(backcom.Length, 2) & " "

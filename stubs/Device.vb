@@ -54,7 +54,7 @@ Public Module Device
                 Compatible = True
                 Return Ack
         End Select
-        Dim text As String = System.Text.Encoding.ASCII.GetString(command).TrimEnd(ChrW(13))
+        Dim text As String = System.Text.Encoding.ASCII.GetString(command).TrimEnd(ControlChars.Cr)
         Dim address As Integer
         If text.StartsWith("?1 SF1 ") Or text.StartsWith("!1 SF1 ") Then
             ' A block command whose address is not hex is refused with a single NAK byte.
